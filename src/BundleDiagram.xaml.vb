@@ -349,13 +349,14 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
             'Set Pass Numbers for the Shown Passes.
             SetPassNumbers()
 
-            ' A non-zero handle from the drawing call is returned to the caller and ghmf is
-            ' cleared, so Paint replays nothing; otherwise the existing ghmf is replayed straight
-            ' away.
+            ' A non-zero error code from the drawing call is returned to the caller and ghmf is
+            ' cleared, so Paint replays nothing; otherwise the new picture becomes ghmf and is
+            ' replayed straight away.
             If NewhSrcwmf <> 0 Then
                 DisplayBundleDiagram = NewhSrcwmf
                 ghmf = 0
             Else
+                ghmf = Msg
                 'added this code to refresh the screen and help speed up the execution
                 BundleDiagram_Paint(Me, New EventArgs())
                 TubeLayout.AutoRedraw = True
@@ -601,7 +602,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
 
         ReadOnly Property GetNumberOfTubes(ByVal Index As Short) As Short
             Get
-                If Index > m_GeomData.Count Then
+                If Index >= m_GeomData.Count Then
                     GetNumberOfTubes = 0
                 Else
                     Dim TG As TubeGeometry
@@ -614,7 +615,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
 
         ReadOnly Property GetPassNumber(ByVal Index As Short) As Short
             Get
-                If Index > m_GeomData.Count Then
+                If Index >= m_GeomData.Count Then
                     GetPassNumber = 0
                 Else
                     Dim TG As TubeGeometry
@@ -816,7 +817,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
                     .Content = (i + 1).ToString()
                     .Tag = i.ToString()
                     .Width = 50
-                    .Foreground = New SolidColorBrush(AspenTech.EDR.Drawing.DrawingBox.ToColor(Me.m_PassColours(i Mod 14) + 1))
+                    .Foreground = New SolidColorBrush(AspenTech.EDR.Drawing.DrawingBox.ToColor(Me.m_PassColours((i Mod 14) + 1)))
                 End With
                 AddHandler rbButton.Checked, AddressOf Pass_Chosen_CheckedChanged
                 Pass_Chosen.Add(rbButton)
@@ -862,6 +863,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
                 ReDisplayBundleDiagram = NewhSrcwmf
                 ghmf = 0
             Else
+                ghmf = Msg
                 'added this code to refresh the screen and help speed up the execution
                 BundleDiagram_Paint(Me, New EventArgs())
                 TubeLayout.AutoRedraw = True
@@ -962,7 +964,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
         End Function
 
         Function TubeGeomItem(ByRef Index As Short, ByRef RowNumber As Short, ByRef NumberOfTubes As Short, ByRef PassNumber As Short) As Integer
-            If Index > m_GeomData.Count Then
+            If Index >= m_GeomData.Count Then
                 TubeGeomItem = 0
             Else
                 Dim TG As TubeGeometry
