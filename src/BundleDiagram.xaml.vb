@@ -1184,6 +1184,41 @@ DisplayInfo:
             End If
         End Sub
 
+        Private Sub TubeLayout_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles ZDiagram.MouseLeftButtonDown
+            If m_bPrinting Or ghmf = 0 Then Return
+            ' The press in drawing coordinates is one corner of the zoom window; firstPosition,
+            ' shifted as in MouseMove, anchors the rubber-band rectangle that MouseMove grows.
+            XS = CSng(TubeLayout.CurrentMousePosition.X)
+            YS = CSng(TubeLayout.CurrentMousePosition.Y)
+            firstPosition = Mouse.GetPosition(TubeLayout)
+            firstPosition.X = firstPosition.X + TubeLayout.Left
+            firstPosition.Y = firstPosition.Y + TubeLayout.Top
+            zoomRectangle = New Rectangle With {.Stroke = Brushes.Black, .StrokeDashArray = New DoubleCollection(zoomRectangleStrokeDashArray)}
+            Canvas.SetLeft(zoomRectangle, firstPosition.X)
+            Canvas.SetTop(zoomRectangle, firstPosition.Y)
+            TubeLayout.Children.Add(zoomRectangle)
+        End Sub
+
+        Private Sub TubeLayout_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles ZDiagram.MouseLeftButtonUp
+            If zoomRectangle Is Nothing Then Return
+            TubeLayout.Children.Remove(zoomRectangle)
+            zoomRectangle = Nothing
+            XL = CSng(TubeLayout.CurrentMousePosition.X)
+            YL = CSng(TubeLayout.CurrentMousePosition.Y)
+            ' A drag with no width or no height zooms nothing.
+            If XL = XS Or YL = YS Then Return
+            ' y runs upward, so the top is the higher point; the height follows the width so that
+            ' the window keeps the full drawing's shape, gsXSize to Abs(gsYSize).
+            ZoomedLeft = Math.Min(XS, XL)
+            ZoomedRight = Math.Max(XS, XL)
+            ZoomedTop = Math.Max(YS, YL)
+            ZoomedBottom = ZoomedTop - (ZoomedRight - ZoomedLeft) * Math.Abs(gsYSize) / gsXSize
+            fScale = gsXSize / (ZoomedRight - ZoomedLeft)
+            Zoomed = True
+            ' Tag 4 is no direction, so cmdArrow_Click redraws the new window without moving it.
+            cmdArrow_Click(New Button With {.Tag = "4"}, e)
+        End Sub
+
         Private Sub TubeLayout_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs) Handles ZDiagram.MouseRightButtonDown
             If m_bPrinting Then Return
             Dim CurrentPosition As Point = Mouse.GetPosition(TubeLayout)
@@ -1397,7 +1432,9 @@ ColourOne:
 
         Public Sub ZoomToFit() Implements IShellZoomable.ZoomToFit
             TubeLayout.ResetZoom()
-
+            ' Leaves a dragged zoom too, so Paint shows the whole drawing again.
+            Zoomed = False
+            BundleDiagram_Paint(Me, New EventArgs())
         End Sub
 
         Public Function GetCurrentZoomFactor() As Double Implements IShellZoomable.GetCurrentZoomFactor
