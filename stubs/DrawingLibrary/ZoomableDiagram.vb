@@ -33,7 +33,7 @@ Namespace AspenTech.EDR.Drawing
             Dim newFactor As Double = Math.Max(1, If(e.Delta > 0, oldFactor * WheelStep, oldFactor / WheelStep))
             Drawing_Box.PreviousZoomFactor = oldFactor
             ' The box point under the mouse stays under the mouse.
-            Drawing_Box.ZoomAt(newFactor, e.GetPosition(Drawing_Box), e.GetPosition(CType(Content, IInputElement)))
+            Drawing_Box.ZoomAt(newFactor, e.GetPosition(Drawing_Box), e.GetPosition(Me))
             Drawing_Box.UpdateHorizontalScrollbarInfo()
             Drawing_Box.UpdateVerticalScrollbarInfo()
             e.Handled = True
