@@ -1197,11 +1197,13 @@ DisplayInfo:
             Canvas.SetLeft(zoomRectangle, firstPosition.X)
             Canvas.SetTop(zoomRectangle, firstPosition.Y)
             TubeLayout.Children.Add(zoomRectangle)
+            ZDiagram.CaptureMouse()
         End Sub
 
         Private Sub TubeLayout_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles ZDiagram.MouseLeftButtonUp
             If zoomRectangle Is Nothing Then Return
             TubeLayout.Children.Remove(zoomRectangle)
+            ZDiagram.ReleaseMouseCapture()
             zoomRectangle = Nothing
             XL = CSng(TubeLayout.CurrentMousePosition.X)
             YL = CSng(TubeLayout.CurrentMousePosition.Y)
