@@ -643,6 +643,15 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
             End Get
             Set(ByVal value As Boolean)
                 m_HideButtons = value
+                If m_HideButtons Then
+                    cmdClear.Visibility = Visibility.Collapsed
+                    CancelButton.Visibility = Visibility.Collapsed
+                    ApplyButton.Visibility = Visibility.Collapsed
+                Else
+                    cmdClear.Visibility = Visibility.Visible
+                    CancelButton.Visibility = Visibility.Visible
+                    ApplyButton.Visibility = Visibility.Visible
+                End If
             End Set
         End Property
 
