@@ -1,6 +1,6 @@
 Module DrawBundle
 
-    Private Const HS_BDIAGONAL As Short = 1
+    Private Const HS_BDIAGONAL As Short = 3
     Private Const HS_FDIAGONAL As Short = 2
     Private Const SYSTEM_FONT As Short = 13
 
@@ -289,7 +289,7 @@ Module DrawBundle
                         Drawing.WriteTextAlign(CShort(TA_CENTER), CShort(TA_TOP), _
                         0.5 * gXSize, dimcen, 0.5 * gXSize, dimcen, "Error in tube bundle data")
                     End If
-                    Exit Function
+                    GoTo DeleteBrushes
                 End If
             Else
                 If .NumberOfRows > 100 Then
@@ -301,7 +301,7 @@ Module DrawBundle
                     ErrorReturn = iErr
                     Drawing.WriteTextAlign(CShort(TA_CENTER), CShort(TA_TOP), _
                     0.5 * gXSize, dimcen, 0.5 * gXSize, dimcen, "Invalid number of Tubes for selected bundle type and number rows")
-                    Exit Function
+                    GoTo DeleteBrushes
                 End If
 
 
@@ -361,7 +361,7 @@ Module DrawBundle
                         For n = 1 To Gst(m, 2)
                             ' Wraps pass numbers into the 14 colours by subtracting 14 up to three
                             ' times. For example, 17 becomes 3 and 30 becomes 2. A pass above 56
-                            ' ends the function without drawing the rest or deleting the brushes.
+                            ' stops the tubes there; the title and arrow are still drawn.
                             k = dimx(m, n, 2)
                             If k > 14 Then
                                 k = k - 14
@@ -373,7 +373,7 @@ Module DrawBundle
                                 k = k - 14
                             End If
                             If k > 14 Then
-                                Exit Function
+                                GoTo EndOfTubes
                             Else
                                 ' A negative pass uses colour 1. Pass 0 stays 0, which selects the
                                 ' never-created slot 0 and skips the fin-tip circle.
@@ -426,7 +426,7 @@ Module DrawBundle
                                 k = k - 14
                             End If
                             If k > 14 Then
-                                Exit Function
+                                GoTo EndOfTubes
                             Else
                                 With Drawing
                                     .ObjectSelect(m_BrushPass(k))
@@ -499,7 +499,9 @@ Module DrawBundle
                 Next
             End If
 
+EndOfTubes:
             If .DrawingType <> BundleDiagram.eDrawingType.dtDXF Then
+                Drawing.ObjectSelect(Drawing.StockObjectSelect(SYSTEM_FONT))
                 Drawing.ObjectDelete(FontEdit)
             End If
 
@@ -541,7 +543,8 @@ Module DrawBundle
             DrawBundleDiagram = iResult
         End With
 
-        ' Brushes are deleted only on this path; the earlier exits return before this point.
+        ' The error exits come here too, so every path deletes the brushes.
+DeleteBrushes:
         For i = 1 To 15
             Drawing.ObjectDelete(m_BrushPass(i))
             Drawing.ObjectDelete(m_BrushPattern(i, 1))

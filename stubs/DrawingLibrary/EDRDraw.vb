@@ -55,9 +55,9 @@ Namespace ATVDrawUtils
             Return Add(New SolidColorBrush(DrawingBox.ToColor(colour)))
         End Function
 
-        ''' <summary>A brush of diagonal lines in that colour: style 1 one diagonal, 2 the other.</summary>
+        ''' <summary>A brush of diagonal lines in that colour, by the GDI hatch style: 3 back diagonal (/), 2 forward (\).</summary>
         Public Function DrawingBrushCreate(style As Integer, colour As Integer) As Integer
-            Dim line As New LineGeometry(New Point(0, If(style = 1, HatchSpacing, 0)), New Point(HatchSpacing, If(style = 1, 0, HatchSpacing)))
+            Dim line As New LineGeometry(New Point(0, If(style = 3, HatchSpacing, 0)), New Point(HatchSpacing, If(style = 3, 0, HatchSpacing)))
             Dim tile As New Rect(0, 0, HatchSpacing, HatchSpacing)
             Return Add(New DrawingBrush(New GeometryDrawing(Nothing, New Pen(New SolidColorBrush(DrawingBox.ToColor(colour)), 1), line)) With {
                 .TileMode = TileMode.Tile, .Viewport = tile, .ViewportUnits = BrushMappingMode.Absolute, .Viewbox = tile, .ViewboxUnits = BrushMappingMode.Absolute})
