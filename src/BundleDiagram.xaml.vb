@@ -1248,6 +1248,8 @@ DisplayInfo:
                     Dim FinTipDiameter As Single = m_FinTipDiameter(1)
                     Dim PassDiameter As Single = m_TubeOD(1)
                     Dim Found As Boolean = False
+                    ' No press spot until this press finds a tube.
+                    MDrow = 0
 
                     Dim Row, Tube As Short
                     Dim YLoc As Single
@@ -1331,8 +1333,10 @@ DisplayInfo:
                         Exit Sub
 ' Fills every tube in the rectangle spanned by the press spot (MDrow, MDtube) and the release
 ' tube, whichever way the drag went. Example: a press at row 5 tube 2 and a release at row 3 tube
-' 4 give rows 3 to 5 and tubes 2 to 4.
+' 4 give rows 3 to 5 and tubes 2 to 4. A press that found no tube leaves MDrow 0, and then only
+' the release tube is filled.
 ColourOne:
+                        If MDrow = 0 Then MDrow = Row : MDtube = Tube
                         'handle inverse drag up + down, right + left
                         'determine start end rows stubes
                         If Row < MDrow Then
@@ -1378,6 +1382,7 @@ ColourOne:
                 SetPassNumbers()
                 If Found Then
                     ReDisplayBundleDiagram()
+                    ApplyButton.IsEnabled = True
                 End If
             End If
         End Sub
