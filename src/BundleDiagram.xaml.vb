@@ -1156,13 +1156,17 @@ DisplayInfo:
                             ' With no band ends set, rows are split evenly between fin types.
                             ' CType rounds the quotient to the nearest Short, ties to even, so 10
                             ' rows over 4 types gives band ends 2, 4 and 6, and rows 7 to 10 show
-                            ' type 4. These writes persist, so later hovers take the other branch.
+                            ' type 4. For 2 or 3 types the last band ends at the final row. These
+                            ' writes persist, so later hovers take the other branch.
                             m_LastRowForFin(1) = CType(m_NumberOfRows / m_NumberOfFinTypes, Short)
                             If m_NumberOfFinTypes = 4 Then
                                 m_LastRowForFin(2) = CType(2 * m_LastRowForFin(1), Short)
                                 m_LastRowForFin(3) = CType(3 * m_LastRowForFin(1), Short)
                             ElseIf m_NumberOfFinTypes = 3 Then
                                 m_LastRowForFin(2) = CType(2 * m_LastRowForFin(1), Short)
+                                m_LastRowForFin(3) = CType(m_NumberOfRows, Short)
+                            ElseIf m_NumberOfFinTypes = 2 Then
+                                m_LastRowForFin(2) = CType(m_NumberOfRows, Short)
                             End If
                         Else
                             'For Replace Fins Config
