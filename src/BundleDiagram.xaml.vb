@@ -149,7 +149,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
 
             ' The last argument is the inverse of the aspect ratio, width over height; about 1.353
             ' for the default.
-            Drawing.PrintToDeviceContext(hdcPrint, XStart, yStart, XSize, YSize, MetaFileHandle, CType(1 / m_AspectRatio, Single))
+            Drawing.PrintToDeviceContext(hdcPrint, XStart, yStart, XSize, YSize, MetaFileHandle, 1 / m_AspectRatio)
 
         End Function
 
@@ -631,7 +631,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
                 ' Returns Nothing when Index is at or past the end.
                 If Index < m_GeomData.Count Then
 
-                    GetTubeGeomItem = CType(m_GeomData(Index), TubeGeometry)
+                    GetTubeGeomItem = m_GeomData(Index)
 
                 End If
             End Get
@@ -1164,18 +1164,18 @@ DisplayInfo:
                                 m_LastRowForFin(3) = CType(3 * m_LastRowForFin(1), Short)
                             ElseIf m_NumberOfFinTypes = 3 Then
                                 m_LastRowForFin(2) = CType(2 * m_LastRowForFin(1), Short)
-                                m_LastRowForFin(3) = CType(m_NumberOfRows, Short)
+                                m_LastRowForFin(3) = m_NumberOfRows
                             ElseIf m_NumberOfFinTypes = 2 Then
-                                m_LastRowForFin(2) = CType(m_NumberOfRows, Short)
+                                m_LastRowForFin(2) = m_NumberOfRows
                             End If
                         Else
                             'For Replace Fins Config
                             If m_NumberOfFinTypes = 2 Then
                                 ' Once band ends exist, the last band for 2 or 3 fin types is
                                 ' stretched to the final row.
-                                m_LastRowForFin(2) = CType(m_NumberOfRows, Short)
+                                m_LastRowForFin(2) = m_NumberOfRows
                             ElseIf m_NumberOfFinTypes = 3 Then
-                                m_LastRowForFin(3) = CType(m_NumberOfRows, Short)
+                                m_LastRowForFin(3) = m_NumberOfRows
                             End If
                         End If
 
@@ -1375,7 +1375,7 @@ ColourOne:
                                             ' + I * m_NumTubesInRepeat in the later repeats; e.g.
                                             ' with 6 tubes per repeat and 3 repeats, tube 2 also
                                             ' sets tubes 8 and 14.
-                                            m_dimx(RowIndex, CType(TubeIndex + (I * m_NumTubesInRepeat), Short), 2) = m_PassNumber
+                                            m_dimx(RowIndex, TubeIndex + (I * m_NumTubesInRepeat), 2) = m_PassNumber
                                         Next
                                     End If
                                 End If
@@ -1396,7 +1396,7 @@ ColourOne:
             ' than the ratio allows, the height is kept and the width reduced, otherwise the width
             ' is kept. With the 0.739 fallback ratio, a width of 920 gives a height of 680.
             Dim DrawingRatio As Single = PreferredAspectRatio
-            Dim ScalingFactor As Single = CType(1 / DrawingRatio, Single)
+            Dim ScalingFactor As Single = 1 / DrawingRatio
             If TubeLayout.ActualHeight < DrawingRatio * TubeLayout.ActualWidth Then
                 TubeLayout.DiagramWidth = ScalingFactor * TubeLayout.ActualHeight
                 TubeLayout.DiagramHeight = TubeLayout.ActualHeight

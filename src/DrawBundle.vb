@@ -264,9 +264,9 @@ Module DrawBundle
         Dim crFore As Integer = &H404040
 
         For i = 1 To 15
-            m_BrushPass(i) = Drawing.BrushCreate(CInt(m_PassColour(i)))
-            m_BrushPattern(i, 1) = Drawing.DrawingBrushCreate(CInt(HS_FDIAGONAL), CInt(m_PassColour(i)))
-            m_BrushPattern(i, 2) = Drawing.DrawingBrushCreate(CInt(HS_BDIAGONAL), CInt(m_PassColour(i)))
+            m_BrushPass(i) = Drawing.BrushCreate(m_PassColour(i))
+            m_BrushPattern(i, 1) = Drawing.DrawingBrushCreate(HS_FDIAGONAL, m_PassColour(i))
+            m_BrushPattern(i, 2) = Drawing.DrawingBrushCreate(HS_BDIAGONAL, m_PassColour(i))
         Next i
 
         With AcolDiagram
@@ -283,10 +283,10 @@ Module DrawBundle
                     End If
 
                     If iErr = -1 Then
-                        Drawing.WriteTextAlign(CShort(TA_CENTER), CShort(TA_TOP), _
+                        Drawing.WriteTextAlign(TA_CENTER, TA_TOP, _
                         0.5 * gXSize, dimcen, 0.5 * gXSize, dimcen, "Invalid number of Tubes for selected bundle type and number rows")
                     ElseIf iErr = -2 Then
-                        Drawing.WriteTextAlign(CShort(TA_CENTER), CShort(TA_TOP), _
+                        Drawing.WriteTextAlign(TA_CENTER, TA_TOP, _
                         0.5 * gXSize, dimcen, 0.5 * gXSize, dimcen, "Error in tube bundle data")
                     End If
                     GoTo DeleteBrushes
@@ -299,7 +299,7 @@ Module DrawBundle
                     iErr = -1
                     DrawBundleDiagram = iErr
                     ErrorReturn = iErr
-                    Drawing.WriteTextAlign(CShort(TA_CENTER), CShort(TA_TOP), _
+                    Drawing.WriteTextAlign(TA_CENTER, TA_TOP, _
                     0.5 * gXSize, dimcen, 0.5 * gXSize, dimcen, "Invalid number of Tubes for selected bundle type and number rows")
                     GoTo DeleteBrushes
                 End If
@@ -330,10 +330,10 @@ Module DrawBundle
                 ' = 8.89 for DXF output, or a character size of 18 for other output.
                 Drawing.DXFTextHeight = 0.35 * Diam_in * DIAGRAM_SIZE
             Else
-                FontEdit = Drawing.CharSize(CShort(0.7 * Diam_in * DIAGRAM_SIZE), CShort(0))
+                FontEdit = Drawing.CharSize(CShort(0.7 * Diam_in * DIAGRAM_SIZE), 0)
                 ' A zero OD falls back to the fin-tip diameter for the font size.
                 If Diam_in = 0 Then
-                    FontEdit = Drawing.CharSize(CShort(0.6 * Diammin * DIAGRAM_SIZE), CShort(0))
+                    FontEdit = Drawing.CharSize(CShort(0.6 * Diammin * DIAGRAM_SIZE), 0)
                 End If
 
                 Drawing.ObjectSelect(FontEdit)
@@ -389,20 +389,20 @@ Module DrawBundle
                                     If k <> 0 Then
                                         ' The fin-tip circle is drawn first so the tube OD circle
                                         ' and its label end up on top of it.
-                                        .DrawEllipse(CShort(0), _
+                                        .DrawEllipse(0, _
                                         0.5 * Diammin * DIAGRAM_SIZE, 0.5 * Diammin * DIAGRAM_SIZE, 0, _
                                         360, _
                                         dimx(m, n, 1) * DIAGRAM_SIZE, dimcen)
                                     End If
 
-                                    .DrawEllipse(CShort(0), _
+                                    .DrawEllipse(0, _
                                     0.5 * Diam_in * DIAGRAM_SIZE, 0.5 * Diam_in * DIAGRAM_SIZE, 0, _
                                     360, _
                                     dimx(m, n, 1) * DIAGRAM_SIZE, dimcen)
 
                                     ' The label shows the raw pass number, not the wrapped colour
                                     ' index.
-                                    .WriteTextAlign(CShort(TA_CENTER), CShort(TA_BOTTOM), _
+                                    .WriteTextAlign(TA_CENTER, TA_BOTTOM, _
                                     dimx(m, n, 1) * DIAGRAM_SIZE, dimcen + 0.4 * Diam_in * DIAGRAM_SIZE, _
                                     dimx(m, n, 1) * DIAGRAM_SIZE, dimcen + 0.4 * Diam_in * DIAGRAM_SIZE, CStr(dimx(m, n, 2)))
                                 End With
@@ -433,18 +433,18 @@ Module DrawBundle
                                     dimcen = (AcolDiagram.NumberOfRows - m + 1) * AcolDiagram.LongitudinalPitch * DIAGRAM_SIZE
 
                                     If k <> 0 Then
-                                        .DrawEllipse(CShort(0), _
+                                        .DrawEllipse(0, _
                                         0.5 * Diammin * DIAGRAM_SIZE, 0.5 * Diammin * DIAGRAM_SIZE, 0, _
                                         360, _
                                         dimx(m, n, 1) * DIAGRAM_SIZE, dimcen)
 
                                     End If
-                                    .DrawEllipse(CShort(0), _
+                                    .DrawEllipse(0, _
                                     0.5 * Diam_in * DIAGRAM_SIZE, 0.5 * Diam_in * DIAGRAM_SIZE, 0, _
                                     360, _
                                     dimx(m, n, 1) * DIAGRAM_SIZE, dimcen)
 
-                                    .WriteTextAlign(CShort(TA_CENTER), CShort(TA_BOTTOM), _
+                                    .WriteTextAlign(TA_CENTER, TA_BOTTOM, _
                                     dimx(m, n, 1) * DIAGRAM_SIZE, dimcen + 0.4 * Diam_in * DIAGRAM_SIZE, _
                                     dimx(m, n, 1) * DIAGRAM_SIZE, dimcen + 0.4 * Diam_in * DIAGRAM_SIZE, CStr(dimx(m, n, 2)))
                                 End With
@@ -453,7 +453,7 @@ Module DrawBundle
                                     With Drawing
                                         .ObjectSelect(m_BrushPass(k))
                                         If k <> 0 Then
-                                            .DrawEllipse(CShort(0), _
+                                            .DrawEllipse(0, _
                                             0.5 * Diammin * DIAGRAM_SIZE, 0.5 * Diammin * DIAGRAM_SIZE, 0, _
                                             360, _
                                             dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 1) * DIAGRAM_SIZE, dimcen)
@@ -469,7 +469,7 @@ Module DrawBundle
                                         End If
 
                                         If k <> 0 Then
-                                            .DrawEllipse(CShort(0), _
+                                            .DrawEllipse(0, _
                                             0.5 * Diammin * DIAGRAM_SIZE, 0.5 * Diammin * DIAGRAM_SIZE, 0, _
                                             360, _
                                             dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 1) * DIAGRAM_SIZE, dimcen)
@@ -480,17 +480,17 @@ Module DrawBundle
                                         ' ByRef.
                                         dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 2) = bCircleON
 
-                                        .DrawEllipse(CShort(0), _
+                                        .DrawEllipse(0, _
                                         0.5 * Diam_in * DIAGRAM_SIZE, 0.5 * Diam_in * DIAGRAM_SIZE, 0, _
                                         360, _
                                         dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 1) * DIAGRAM_SIZE, dimcen)
 
-                                        .WriteTextAlign(CShort(TA_CENTER), CShort(TA_BOTTOM), _
-                                        dimx(m, CShort(n + jj * AcolDiagram.NumberOfTubesInRepeat), 1) * DIAGRAM_SIZE, _
+                                        .WriteTextAlign(TA_CENTER, TA_BOTTOM, _
+                                        dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 1) * DIAGRAM_SIZE, _
                                         dimcen + 0.4 * Diam_in * DIAGRAM_SIZE, _
-                                        dimx(m, CShort(n + jj * AcolDiagram.NumberOfTubesInRepeat), 1) * DIAGRAM_SIZE, _
+                                        dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 1) * DIAGRAM_SIZE, _
                                         dimcen + 0.4 * Diam_in * DIAGRAM_SIZE, _
-                                        CStr(dimx(m, CShort(n + jj * AcolDiagram.NumberOfTubesInRepeat), 2)))
+                                        CStr(dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 2)))
                                     End With
                                 Next
                             End If
@@ -510,14 +510,14 @@ EndOfTubes:
             Else
                 ' gYSize comes out of Do_Mapping negative, hence Abs. Title text is 5% of the
                 ' diagram height, or 2.5% for DXF.
-                FontEdit = Drawing.CharSize(CShort(0.05 * System.Math.Abs(gYSize)), CShort(0))
+                FontEdit = Drawing.CharSize(CShort(0.05 * System.Math.Abs(gYSize)), 0)
                 Drawing.ObjectSelect(FontEdit)
             End If
             ' One longitudinal pitch above the top row.
             dimcen = (.NumberOfRows + 1) * .LongitudinalPitch * DIAGRAM_SIZE
 
-            Drawing.WriteTextAlign(CShort(TA_CENTER), CShort(TA_TOP), 0.5 * gXSize, dimcen, 0.5 * gXSize, dimcen, ("X-Flow Direction"))
-            Drawing.WriteTextAlign(CShort(TA_LEFT), CShort(TA_TOP), 0.5 * gXSize, dimcen, 0.5 * gXSize, _
+            Drawing.WriteTextAlign(TA_CENTER, TA_TOP, 0.5 * gXSize, dimcen, 0.5 * gXSize, dimcen, ("X-Flow Direction"))
+            Drawing.WriteTextAlign(TA_LEFT, TA_TOP, 0.5 * gXSize, dimcen, 0.5 * gXSize, _
             dimcen, (""))
 
             ' Selects the stock font so FontEdit is not the selected object when it is deleted.
@@ -606,11 +606,11 @@ DeleteBrushes:
                         ' Origin is at x = 0. The top edge is Bottom - offset and the bottom edge
                         ' is -offset. gYSize is stored negative and the drawing code uses its
                         ' absolute value.
-                        Drawing.Define_Mapping(CSng(0), CSng((Bottom - Diagram_x_off) * fFact), CSng(CSng(Top * fFact)), CSng(-Diagram_x_off * fFact))
-                        gLeft = CSng(0)
-                        gTop = CSng((Bottom - Diagram_x_off) * fFact)
-                        gXSize = CSng(System.Math.Abs(CSng(Top * fFact)))
-                        gYSize = CSng(-System.Math.Abs(CSng(Bottom * fFact)))
+                        Drawing.Define_Mapping(0, (Bottom - Diagram_x_off) * fFact, Top * fFact, -Diagram_x_off * fFact)
+                        gLeft = 0
+                        gTop = (Bottom - Diagram_x_off) * fFact
+                        gXSize = System.Math.Abs(Top * fFact)
+                        gYSize = -System.Math.Abs(Bottom * fFact)
 
                         gGap = Diagram_x_off
 
@@ -625,11 +625,11 @@ DeleteBrushes:
 
                         Dim Diagram_x_off As Single = .LongitudinalPitch * (IOFF - .NumberOfRows) / 2
 
-                        Drawing.Define_Mapping(CSng(0), CSng((Bottom - Diagram_x_off) * fFact), CSng(CSng(Top * fFact)), CSng(-Diagram_x_off * fFact))
-                        gLeft = CSng(0)
-                        gTop = CSng((Bottom - Diagram_x_off) * fFact)
-                        gXSize = CSng(System.Math.Abs(CSng(Top * fFact)))
-                        gYSize = CSng(-System.Math.Abs(CSng(Bottom * fFact)))
+                        Drawing.Define_Mapping(0, (Bottom - Diagram_x_off) * fFact, Top * fFact, -Diagram_x_off * fFact)
+                        gLeft = 0
+                        gTop = (Bottom - Diagram_x_off) * fFact
+                        gXSize = System.Math.Abs(Top * fFact)
+                        gYSize = -System.Math.Abs(Bottom * fFact)
 
                         gGap = Diagram_x_off
                     End If
