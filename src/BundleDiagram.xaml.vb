@@ -221,8 +221,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
                 ' Paint replays with these saved origins while zoomed.
                 SavedlPos = lPos
                 SavedtPos = tPos
-                Dim TempHMF As Integer = ghmf
-                Drawing.PlayRectangularPicture(TubeLayout, TempHMF, fScale * TubeLayout.ClientRectangle.Width, fScale * TubeLayout.ClientRectangle.Height, lPos, tPos)
+                Drawing.PlayRectangularPicture(TubeLayout, ghmf, fScale * TubeLayout.ClientRectangle.Width, fScale * TubeLayout.ClientRectangle.Height, lPos, tPos)
                 TubeLayout.Scale(ZoomedLeft, ZoomedTop, ZoomedRight, ZoomedBottom)
                 lPos = CSng(-fOffSetX * TubeLayout.ClientRectangle.Width * fScale)
                 tPos = CSng(-fOffSetY * TubeLayout.ClientRectangle.Height * fScale)
@@ -589,10 +588,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
 
                 ' Returns 0 for any index at or past the end.
                 If Index < m_GeomData.Count Then
-                    Dim TG As TubeGeometry
-                    TG = m_GeomData(Index)
-                    GetRowNumber = TG.RowNumber
-                    TG = Nothing
+                    GetRowNumber = m_GeomData(Index).RowNumber
                 Else
                     GetRowNumber = 0
                 End If
@@ -605,10 +601,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
                 If Index >= m_GeomData.Count Then
                     GetNumberOfTubes = 0
                 Else
-                    Dim TG As TubeGeometry
-                    TG = m_GeomData(Index)
-                    GetNumberOfTubes = TG.NumberOfTubes
-                    TG = Nothing
+                    GetNumberOfTubes = m_GeomData(Index).NumberOfTubes
                 End If
             End Get
         End Property
@@ -618,10 +611,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
                 If Index >= m_GeomData.Count Then
                     GetPassNumber = 0
                 Else
-                    Dim TG As TubeGeometry
-                    TG = m_GeomData(Index)
-                    GetPassNumber = TG.PassNumber
-                    TG = Nothing
+                    GetPassNumber = m_GeomData(Index).PassNumber
                 End If
             End Get
         End Property
@@ -897,9 +887,6 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
             Dim J As Short
             Dim TG As TubeGeometry
 
-            Dim PassNo As Short
-            Dim RowEnd, TubeEnd As Short
-
             If m_NumberOfRows <> 0 Then
                 For I = 1 To NumberOfRows
                     Dim NumberOfTubesPerRow As Short
@@ -915,41 +902,29 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
                         If J < NumberOfTubesPerRow Then
                             If m_dimx(I, J, 2) <> m_dimx(I, J + 1, 2) Then
                                 'Add New Item
-                                TubeEnd = J
-                                RowEnd = I
-                                PassNo = CType(m_dimx(I, J, 2), Short)
                                 TG = New TubeGeometry()
-                                TG.NumberOfTubes = TubeEnd
-                                TG.PassNumber = PassNo
-                                TG.RowNumber = RowEnd
+                                TG.NumberOfTubes = J
+                                TG.PassNumber = CType(m_dimx(I, J, 2), Short)
+                                TG.RowNumber = I
                                 m_GeomData.Add(TG)
-                                TG = Nothing
                             End If
                         ElseIf J = NumberOfTubesPerRow Then
                             If I < m_NumberOfRows Then
                                 If m_dimx(I + 1, 1, 2) <> m_dimx(I, J, 2) Then
                                     'Add New Item
-                                    TubeEnd = J
-                                    RowEnd = I
-                                    PassNo = CType(m_dimx(I, J, 2), Short)
                                     TG = New TubeGeometry()
-                                    TG.NumberOfTubes = TubeEnd
-                                    TG.PassNumber = PassNo
-                                    TG.RowNumber = RowEnd
+                                    TG.NumberOfTubes = J
+                                    TG.PassNumber = CType(m_dimx(I, J, 2), Short)
+                                    TG.RowNumber = I
                                     m_GeomData.Add(TG)
-                                    TG = Nothing
                                 End If
                             ElseIf I = m_NumberOfRows Then
                                 'Add New Item
-                                TubeEnd = J
-                                RowEnd = I
-                                PassNo = CType(m_dimx(I, J, 2), Short)
                                 TG = New TubeGeometry()
-                                TG.NumberOfTubes = TubeEnd
-                                TG.PassNumber = PassNo
-                                TG.RowNumber = RowEnd
+                                TG.NumberOfTubes = J
+                                TG.PassNumber = CType(m_dimx(I, J, 2), Short)
+                                TG.RowNumber = I
                                 m_GeomData.Add(TG)
-                                TG = Nothing
                             End If
                         End If
                     Next
@@ -964,7 +939,6 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
             TG.NumberOfTubes = NumberOfTubes
             TG.PassNumber = PassNumber
             m_GeomData.Add(TG)
-            TG = Nothing
         End Function
 
         Function RemoveTubeGeomItem(ByRef Index As Short) As Integer
@@ -981,7 +955,6 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
                 RowNumber = TG.RowNumber
                 NumberOfTubes = TG.NumberOfTubes
                 PassNumber = TG.PassNumber
-                TG = Nothing
                 ' -1 is VB True and marks that the outputs were filled.
                 TubeGeomItem = -1
             End If
@@ -1236,7 +1209,6 @@ DisplayInfo:
 
         Private Sub TubeLayout_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs) Handles ZDiagram.MouseRightButtonDown
             If m_bPrinting Then Return
-            Dim CurrentPosition As Point = Mouse.GetPosition(TubeLayout)
             Dim MouseX As Single = CSng(TubeLayout.CurrentMousePosition.X)
             Dim MouseY As Single = CSng(TubeLayout.CurrentMousePosition.Y)
 
@@ -1250,7 +1222,6 @@ DisplayInfo:
                     RaiseEvent MouseClick(Me, New MouseClickEventArgs(MouseX, MouseY))
                 Else
                     Dim FinTipDiameter As Single = m_FinTipDiameter(1)
-                    Dim PassDiameter As Single = m_TubeOD(1)
                     Dim Found As Boolean = False
                     ' No press spot until this press finds a tube.
                     MDrow = 0
@@ -1302,12 +1273,10 @@ DisplayInfo:
 
         Private Sub TubeLayout_MouseRightButtonUp(sender As Object, e As MouseButtonEventArgs) Handles ZDiagram.MouseRightButtonUp
             If m_bPrinting Then Return
-            Dim CurrentPosition As Point = Mouse.GetPosition(TubeLayout)
             Dim MouseX As Single = CSng(TubeLayout.CurrentMousePosition.X)
             Dim MouseY As Single = CSng(TubeLayout.CurrentMousePosition.Y)
             If m_Editable Then
                 Dim FinTipDiameter As Single = m_FinTipDiameter(1)
-                Dim PassDiameter As Single = m_TubeOD(1)
                 Dim Found As Boolean = False
 
                 Dim Row, Tube, SRow, ERow, STube, ETube, I, RowIndex, TubeIndex As Short

@@ -30,7 +30,6 @@ Module DrawBundle
                 subDrawBundle = 0
 
                 Dim i, j, k As Short
-                Dim Rowcount As Short
 
                 'Calculate number of tubes per row as a long integer
                 .TubesPerRow = .NumberOfTubesLong / .NumberOfRows
@@ -165,7 +164,6 @@ Module DrawBundle
                         Exit Function
                     End If
 
-                    Rowcount = 3315
                     'Rearrange  tube centers for staggered tube bundles
                     For k = 1 To .NumberOfRows
                         Select Case .TypeOfBundle
@@ -247,7 +245,7 @@ Module DrawBundle
                 Optional ByRef bInitialize As Boolean = True) As Integer
         m_Drawing = Drawing
 
-        Dim Fmetafile, iResult, m_BrushPass(), m_BrushPattern(,), FontEdit As Integer
+        Dim Fmetafile, m_BrushPass(), m_BrushPattern(,), FontEdit As Integer
         Dim i, jj As Short
         Dim m, n, k, bCircleON As Short
         Dim dimcen As Single
@@ -539,8 +537,7 @@ EndOfTubes:
                 Drawing.DrawLine(CSng(0.5 * gXSize + 0.24 * System.Math.Abs(gYSize)), dimcen, CSng(0.5 * gXSize + 0.22 * System.Math.Abs(gYSize)), CSng(dimcen + 0.01 * System.Math.Abs(gYSize)))
             End If
 
-            iResult = Fmetafile
-            DrawBundleDiagram = iResult
+            DrawBundleDiagram = Fmetafile
         End With
 
         ' The error exits come here too, so every path deletes the brushes.
@@ -648,7 +645,6 @@ DeleteBrushes:
         Static GeoRows(1001) As Object
         Static GeoPasses(1001) As Object
         Static j As Object
-        Static k As Short
 
         Dim i, ilow, n, m, mmm1, n_tubes As Short
         Dim new_row, new_start_row, ipass_col, numtubes_per_pass_per_row As Short
