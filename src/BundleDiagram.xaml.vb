@@ -326,8 +326,8 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
         End Sub
 
         Function DisplayBundleDiagram() As Integer
-            Dim Msg As Integer
-            Dim NewhSrcwmf As Integer
+            Dim NewMetaFile As Integer
+            Dim ErrorCode As Integer
 
             PassIndicators()
 
@@ -343,7 +343,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
 
             'Draw the New Diagram. And Create the MetaFile
 
-            Msg = DrawBundle.DrawBundleDiagram(NewhSrcwmf, Drawing, gsMetaFileName, Me, m_Gst, m_dimx, gsLeft, gsTop, gsXSize, gsYSize, gsGap, m_PassColours, m_GeomData, True)
+            NewMetaFile = DrawBundle.DrawBundleDiagram(ErrorCode, Drawing, gsMetaFileName, Me, m_Gst, m_dimx, gsLeft, gsTop, gsXSize, gsYSize, gsGap, m_PassColours, m_GeomData, True)
 
             'Set Pass Numbers for the Shown Passes.
             SetPassNumbers()
@@ -351,11 +351,11 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
             ' A non-zero error code from the drawing call is returned to the caller and ghmf is
             ' cleared, so Paint replays nothing; otherwise the new picture becomes ghmf and is
             ' replayed straight away.
-            If NewhSrcwmf <> 0 Then
-                DisplayBundleDiagram = NewhSrcwmf
+            If ErrorCode <> 0 Then
+                DisplayBundleDiagram = ErrorCode
                 ghmf = 0
             Else
-                ghmf = Msg
+                ghmf = NewMetaFile
                 'added this code to refresh the screen and help speed up the execution
                 BundleDiagram_Paint(Me, New EventArgs())
                 TubeLayout.AutoRedraw = True
@@ -842,8 +842,8 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
         ''' False as the last drawing argument where DisplayBundleDiagram passes True.
         ''' </summary>
         Private Function ReDisplayBundleDiagram() As Integer
-            Dim Msg As Integer
-            Dim NewhSrcwmf As Integer
+            Dim NewMetaFile As Integer
+            Dim ErrorCode As Integer
 
             'deleting the Old MetaFile
             If m_DrawingType = eDrawingType.dtMetaFile Then
@@ -855,14 +855,14 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
 
             'Draw the New Diagram. And Create the MetaFile
 
-            Msg = DrawBundle.DrawBundleDiagram(NewhSrcwmf, Drawing, gsMetaFileName, Me, m_Gst, m_dimx, gsLeft, gsTop, gsXSize, gsYSize, gsGap, m_PassColours, m_GeomData, False)
+            NewMetaFile = DrawBundle.DrawBundleDiagram(ErrorCode, Drawing, gsMetaFileName, Me, m_Gst, m_dimx, gsLeft, gsTop, gsXSize, gsYSize, gsGap, m_PassColours, m_GeomData, False)
 
 
-            If NewhSrcwmf <> 0 Then
-                ReDisplayBundleDiagram = NewhSrcwmf
+            If ErrorCode <> 0 Then
+                ReDisplayBundleDiagram = ErrorCode
                 ghmf = 0
             Else
-                ghmf = Msg
+                ghmf = NewMetaFile
                 'added this code to refresh the screen and help speed up the execution
                 BundleDiagram_Paint(Me, New EventArgs())
                 TubeLayout.AutoRedraw = True
@@ -1047,8 +1047,8 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
 
 
         Private Function SaveAsDXF(ByRef sDXFFilename As String) As Integer
-            Dim Msg As Integer
-            Dim NewhSrcwmf As Integer
+            Dim NewMetaFile As Integer
+            Dim ErrorCode As Integer
             ' These locals shadow the fields of the same names, so anything the drawing call
             ' writes through them leaves the extents used by Paint and hit-testing unchanged.
             Dim t_Width, t_Height, gsLeft, gsTop As Single
@@ -1057,7 +1057,7 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
             Drawing.DXF = -1
             'Draw the New Diagram. And Create the MetaFile
 
-            Msg = DrawBundle.DrawBundleDiagram(NewhSrcwmf, Drawing, gsMetaFileName, Me, m_Gst, m_dimx, gsLeft, gsTop, t_Width, t_Height, gsGap, m_PassColours, m_GeomData, True)
+            NewMetaFile = DrawBundle.DrawBundleDiagram(ErrorCode, Drawing, gsMetaFileName, Me, m_Gst, m_dimx, gsLeft, gsTop, t_Width, t_Height, gsGap, m_PassColours, m_GeomData, True)
 
         End Function
 

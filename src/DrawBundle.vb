@@ -241,30 +241,30 @@ Module DrawBundle
     Public Function DrawBundleDiagram(ByRef ErrorReturn As Integer, ByRef Drawing As ATVDrawUtils.EDRDraw, ByRef sMetaFileName As Object, _
                 ByRef AcolDiagram As BundleDiagram, ByRef Gst(,) As Single, ByRef dimx(,,) As Single, _
                 ByRef gLeft As Single, ByRef gTop As Single, ByRef gXSize As Single, ByRef gYSize As Single, _
-                ByRef gGap As Single, ByRef m_PassColour() As Integer, ByRef GeomData As List(Of TubeGeometry), _
+                ByRef gGap As Single, ByRef PassColours() As Integer, ByRef GeomData As List(Of TubeGeometry), _
                 Optional ByRef bInitialize As Boolean = True) As Integer
         m_Drawing = Drawing
 
-        Dim Fmetafile, m_BrushPass(), m_BrushPattern(,), FontEdit As Integer
+        Dim Fmetafile, BrushPass(), BrushPattern(,), FontEdit As Integer
         Dim i, jj As Short
-        Dim m, n, k, bCircleON As Short
+        Dim m, n, k, TubePass As Short
         Dim dimcen As Single
         Dim Diammin, Diam_in As Single
         Dim iErr As Integer
 
-        ' Brush slots 1 to 15 are used, so m_PassColour needs indices up to 15. Slot 0 never gets
+        ' Brush slots 1 to 15 are used, so PassColours needs indices up to 15. Slot 0 never gets
         ' a brush.
-        ReDim m_BrushPass(15)
-        ReDim m_BrushPattern(15, 2)
+        ReDim BrushPass(15)
+        ReDim BrushPattern(15, 2)
 
         ErrorReturn = 0
 
         Dim crFore As Integer = &H404040
 
         For i = 1 To 15
-            m_BrushPass(i) = Drawing.BrushCreate(m_PassColour(i))
-            m_BrushPattern(i, 1) = Drawing.DrawingBrushCreate(HS_FDIAGONAL, m_PassColour(i))
-            m_BrushPattern(i, 2) = Drawing.DrawingBrushCreate(HS_BDIAGONAL, m_PassColour(i))
+            BrushPass(i) = Drawing.BrushCreate(PassColours(i))
+            BrushPattern(i, 1) = Drawing.DrawingBrushCreate(HS_FDIAGONAL, PassColours(i))
+            BrushPattern(i, 2) = Drawing.DrawingBrushCreate(HS_BDIAGONAL, PassColours(i))
         Next i
 
         With AcolDiagram
@@ -379,7 +379,7 @@ Module DrawBundle
                                     k = 1
                                 End If
                                 With Drawing
-                                    .ObjectSelect(m_BrushPass(k))
+                                    .ObjectSelect(BrushPass(k))
                                     ' Row 1 is drawn highest. For example, with 4 rows and a pitch
                                     ' of 0.05, row 1 is at y = 200 and row 4 at y = 50.
                                     dimcen = (AcolDiagram.NumberOfRows - m + 1) * AcolDiagram.LongitudinalPitch * DIAGRAM_SIZE
@@ -413,7 +413,7 @@ Module DrawBundle
                         ' gives 4 per repeat, so tube 2 is copied to positions 6 and 10.
                         For n = 1 To .NumberOfTubesInRepeat
                             k = dimx(m, n, 2)
-                            bCircleON = dimx(m, n, 2)
+                            TubePass = dimx(m, n, 2)
                             If k > 14 Then
                                 k = k - 14
                             End If
@@ -427,7 +427,7 @@ Module DrawBundle
                                 GoTo EndOfTubes
                             Else
                                 With Drawing
-                                    .ObjectSelect(m_BrushPass(k))
+                                    .ObjectSelect(BrushPass(k))
                                     dimcen = (AcolDiagram.NumberOfRows - m + 1) * AcolDiagram.LongitudinalPitch * DIAGRAM_SIZE
 
                                     If k <> 0 Then
@@ -449,7 +449,7 @@ Module DrawBundle
 
                                 For jj = 1 To .NumberOfRepeats - 1
                                     With Drawing
-                                        .ObjectSelect(m_BrushPass(k))
+                                        .ObjectSelect(BrushPass(k))
                                         If k <> 0 Then
                                             .DrawEllipse(0, _
                                             0.5 * Diammin * DIAGRAM_SIZE, 0.5 * Diammin * DIAGRAM_SIZE, 0, _
@@ -461,9 +461,9 @@ Module DrawBundle
                                         ' forward and back diagonal by repeat, so neighbouring
                                         ' repeats can be told apart.
                                         If (jj Mod 2 = 0) Then
-                                            .ObjectSelect(m_BrushPattern(k, 1))
+                                            .ObjectSelect(BrushPattern(k, 1))
                                         Else
-                                            .ObjectSelect(m_BrushPattern(k, 2))
+                                            .ObjectSelect(BrushPattern(k, 2))
                                         End If
 
                                         If k <> 0 Then
@@ -476,7 +476,7 @@ Module DrawBundle
                                         ' Writes the pass number into the copied positions of
                                         ' dimx, which the caller sees because dimx is passed
                                         ' ByRef.
-                                        dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 2) = bCircleON
+                                        dimx(m, n + jj * AcolDiagram.NumberOfTubesInRepeat, 2) = TubePass
 
                                         .DrawEllipse(0, _
                                         0.5 * Diam_in * DIAGRAM_SIZE, 0.5 * Diam_in * DIAGRAM_SIZE, 0, _
@@ -543,14 +543,14 @@ EndOfTubes:
         ' The error exits come here too, so every path deletes the brushes.
 DeleteBrushes:
         For i = 1 To 15
-            Drawing.ObjectDelete(m_BrushPass(i))
-            Drawing.ObjectDelete(m_BrushPattern(i, 1))
-            Drawing.ObjectDelete(m_BrushPattern(i, 2))
+            Drawing.ObjectDelete(BrushPass(i))
+            Drawing.ObjectDelete(BrushPattern(i, 1))
+            Drawing.ObjectDelete(BrushPattern(i, 2))
         Next
     End Function
 
     Private Function Do_Mapping(ByRef Drawing As ATVDrawUtils.EDRDraw, ByRef AcolDiagram As BundleDiagram, ByRef fFact As Single, ByRef gLeft As Single, ByRef gTop As Single, ByRef gXSize As Single, ByRef gYSize As Single, ByRef gGap As Single) As Integer
-        Dim Bottom, Top As Single
+        Dim Height, Width As Single
         Dim IOFF As Short
         Dim XLIM As Short
         ' A NaN aspect ratio leaves the mapping and all g* values unchanged.
@@ -559,18 +559,18 @@ DeleteBrushes:
             Do_Mapping = 0
         Else
             With AcolDiagram
-                ' Diagram width is the tube row plus one pitch of margin on each side. Bottom is
-                ' the height that the preferred ratio allows for this width.
-                Top = (.TubesPerRow + 2) * .TransversePitch
-                Bottom = (1.0 * Top * .PreferredAspectRatio)
+                ' Width is the tube row plus one pitch of margin on each side. Height is what the
+                ' preferred ratio allows for this width.
+                Width = (.TubesPerRow + 2) * .TransversePitch
+                Height = (1.0 * Width * .PreferredAspectRatio)
 
                 ' When both sizes are zero or negative, no mapping is defined.
-                If Bottom > 0 OrElse Top > 0 Then
+                If Height > 0 OrElse Width > 0 Then
 
                     'Check whether the depth of geometry can be adjusted
                     'to a preferred height-to-width ratio of the heat
                     'exchanger
-                    If (.NumberOfRows + 2) * .LongitudinalPitch > Bottom Or .LongitudinalPitch < 0.000001 Then
+                    If (.NumberOfRows + 2) * .LongitudinalPitch > Height Or .LongitudinalPitch < 0.000001 Then
                         'Yes, it is possible
                         'Try getting more space around the geometry and see if
                         'that yields an acceptable ratio
@@ -587,48 +587,48 @@ DeleteBrushes:
                         End If
                         'Anyway, adjust the image height accordingly
 
-                        Bottom = .LongitudinalPitch * (.NumberOfRows + XLIM)
+                        Height = .LongitudinalPitch * (.NumberOfRows + XLIM)
 
                         'Repositioning of Scaling Factor
-                        Top = (Bottom / .PreferredAspectRatio)
+                        Width = (Height / .PreferredAspectRatio)
 
                         'Find the number of rows that can fit in the screen
-                        IOFF = Bottom / .LongitudinalPitch - 1
+                        IOFF = Height / .LongitudinalPitch - 1
 
                         ' Centres the rows vertically by splitting the spare row height evenly.
-                        ' For example, 10 rows at pitch 0.05 with XLIM 5 gives Bottom 0.75, IOFF
+                        ' For example, 10 rows at pitch 0.05 with XLIM 5 gives Height 0.75, IOFF
                         ' 14 and an offset of 0.05 * 4 / 2 = 0.1.
-                        Dim Diagram_x_off As Single = .LongitudinalPitch * (IOFF - .NumberOfRows) / 2
+                        Dim Diagram_y_off As Single = .LongitudinalPitch * (IOFF - .NumberOfRows) / 2
 
-                        ' Origin is at x = 0. The top edge is Bottom - offset and the bottom edge
+                        ' Origin is at x = 0. The top edge is Height - offset and the bottom edge
                         ' is -offset. gYSize is stored negative and the drawing code uses its
                         ' absolute value.
-                        Drawing.Define_Mapping(0, (Bottom - Diagram_x_off) * fFact, Top * fFact, -Diagram_x_off * fFact)
+                        Drawing.Define_Mapping(0, (Height - Diagram_y_off) * fFact, Width * fFact, -Diagram_y_off * fFact)
                         gLeft = 0
-                        gTop = (Bottom - Diagram_x_off) * fFact
-                        gXSize = System.Math.Abs(Top * fFact)
-                        gYSize = -System.Math.Abs(Bottom * fFact)
+                        gTop = (Height - Diagram_y_off) * fFact
+                        gXSize = System.Math.Abs(Width * fFact)
+                        gYSize = -System.Math.Abs(Height * fFact)
 
-                        gGap = Diagram_x_off
+                        gGap = Diagram_y_off
 
                     Else 'No, it is not possible
                         'Fill the image with the result sideways
                         'Find the number of rows that can fit in the screen
-                        IOFF = Bottom / .LongitudinalPitch - 1
-                        ' Snaps the height to a whole number of pitches. CShort rounds, so Bottom
-                        ' 0.73 at pitch 0.05 gives IOFF 14 and Bottom 0.75.
-                        Bottom = .LongitudinalPitch * (IOFF + 1)
-                        Top = Bottom / .PreferredAspectRatio
+                        IOFF = Height / .LongitudinalPitch - 1
+                        ' Snaps the height to a whole number of pitches. CShort rounds, so Height
+                        ' 0.73 at pitch 0.05 gives IOFF 14 and Height 0.75.
+                        Height = .LongitudinalPitch * (IOFF + 1)
+                        Width = Height / .PreferredAspectRatio
 
-                        Dim Diagram_x_off As Single = .LongitudinalPitch * (IOFF - .NumberOfRows) / 2
+                        Dim Diagram_y_off As Single = .LongitudinalPitch * (IOFF - .NumberOfRows) / 2
 
-                        Drawing.Define_Mapping(0, (Bottom - Diagram_x_off) * fFact, Top * fFact, -Diagram_x_off * fFact)
+                        Drawing.Define_Mapping(0, (Height - Diagram_y_off) * fFact, Width * fFact, -Diagram_y_off * fFact)
                         gLeft = 0
-                        gTop = (Bottom - Diagram_x_off) * fFact
-                        gXSize = System.Math.Abs(Top * fFact)
-                        gYSize = -System.Math.Abs(Bottom * fFact)
+                        gTop = (Height - Diagram_y_off) * fFact
+                        gXSize = System.Math.Abs(Width * fFact)
+                        gYSize = -System.Math.Abs(Height * fFact)
 
-                        gGap = Diagram_x_off
+                        gGap = Diagram_y_off
                     End If
                 Else
                     'Nothing to change
