@@ -23,7 +23,7 @@ Partial Public Class BundleDiagram
 
         Private m_InhibitDrawing As Boolean
         Private Zoomed As Boolean
-        Private Y_Scale, tPos, lPos, X_Scale, fScale, SavedlPos, SavedtPos, fOffSetY, fOffSetX, SIZE_Renamed As Single
+        Private Y_Scale, tPos, lPos, X_Scale, fScale, SavedlPos, SavedtPos, fOffSetY, fOffSetX As Single
 
         Private Drawing As EDRDraw ' Drawing engine
 
@@ -331,8 +331,8 @@ Private m_TubeOD(4), m_FinTipDiameter(4), m_TubeODPerRow(1000), m_FinTipDiameter
 
             PassIndicators()
 
-            lblBundleWidth.Content = [String].Format("Bundle Width = {0:F1} {1}", m_BundleWidth, m_Uom)
-            lblBundleHeight.Content = [String].Format("           Height = {0:F1} {1}", m_BundleHeight, m_Uom)
+            lblBundleWidth.Content = String.Format("Bundle Width = {0:F1} {1}", m_BundleWidth, m_Uom)
+            lblBundleHeight.Content = String.Format("           Height = {0:F1} {1}", m_BundleHeight, m_Uom)
             'deleting the Old MetaFile
             If m_DrawingType = eDrawingType.dtMetaFile Then
                 If ghmf <> 0 Then Drawing.DeleteFile(ghmf)
@@ -1438,7 +1438,7 @@ ColourOne:
         Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
         ' This method is called by the Set accessor of each property.
-        Protected Sub OnPropertyChanged(ByVal propertyName As String)
+        Protected Overloads Sub OnPropertyChanged(ByVal propertyName As String)
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
         End Sub
 

@@ -259,8 +259,6 @@ Module DrawBundle
 
         ErrorReturn = 0
 
-        Dim crFore As Integer = &H404040
-
         For i = 1 To 15
             BrushPass(i) = Drawing.BrushCreate(PassColours(i))
             BrushPattern(i, 1) = Drawing.DrawingBrushCreate(HS_FDIAGONAL, PassColours(i))
